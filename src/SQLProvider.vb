@@ -37,8 +37,13 @@ Public Class SQLProvider
 		' rely on.
 		sb.Append("SELECT " & MainPKeyList(query))
 		sb.Append(" INTO #Temp" & tempTableNumber.ToString())
-		sb.Append(" FROM " & JoinFilterTables(query))
-		sb.Append(" WHERE " & FilterWhere(query.Filter.FilterItems) & "; ")
+		' With no filter items every main-table row passes, so there is no join and no WHERE.
+		If query.Filter.FilterItems.Count = 0 Then
+			sb.Append(" FROM [" & query.TableName & "]; ")
+		Else
+			sb.Append(" FROM " & JoinFilterTables(query))
+			sb.Append(" WHERE " & FilterWhere(query.Filter.FilterItems) & "; ")
+		End If
 	End Function
 
 	Private Function MainPKeyList(ByVal query As Query) As String
@@ -151,19 +156,27 @@ Public Class SQLProvider
 		Dim children As ArrayList = query.GetChildRelationInfo()
 		Dim relationInfo As RelationInfo
 		Dim relationInfoCollection As RelationInfoCollection
+		Dim index As Integer
 
 		For Each relationInfoCollection In children
-			' The first relation of each chain starts at the main table, so its left column is
-			' the key held in #Temp.
-			relationInfo = relationInfoCollection(0)
-			If relationInfo.LeftColumnNames.Length <> 1 Then
-				Throw New ApplicationException("No algorithm in place for" & _
-					"multiple primary keys")
-			End If
-			sb.Append("SELECT * FROM " & relationInfo.RightTableName & " WHERE ")
+			' The requested table is the last one of the chain. Each relation, from the last back
+			' to the first, adds an IN subquery on its one key column; the first relation starts
+			' at the main table, so its left column is the key held in #Temp.
+			sb.Append("SELECT * FROM " & relationInfoCollection(relationInfoCollection.Count - 1).RightTableName & " WHERE ")
+			For index = relationInfoCollection.Count - 1 To 0 Step -1
+				relationInfo = relationInfoCollection(index)
+				If relationInfo.LeftColumnNames.Length <> 1 Then
+					Throw New ApplicationException("No algorithm in place for" & _
+						"multiple primary keys")
+				End If
+				If index > 0 Then
+					sb.Append("[" & relationInfo.RightTableName & "].[" & relationInfo.RightColumnNames(0) & _
+						"] IN (SELECT [" & relationInfo.LeftColumnNames(0) & "] FROM [" & relationInfo.LeftTableName & "] WHERE ")
+				End If
+			Next
 			sb.Append(SelectFromTempTable(relationInfo.RightTableName, _
 				relationInfo.RightColumnNames(0), relationInfo.LeftColumnNames(0), _
-				tempTableNumber))
+				tempTableNumber) & New String(")"c, relationInfoCollection.Count - 1))
 		Next
 	End Function
 
@@ -179,10 +192,12 @@ Public Class SQLProvider
 		RemoveDuplicateRelations(collectionList)
 
 		For Each relationInfoCollection In collectionList
-			' The main table needs no join. It adds its name only and does not raise
-			' tableCount.
+			' The main table needs no join. It adds its name only where no earlier join has
+			' written it, and does not raise tableCount.
 			If relationInfoCollection.IsSelfJoin Then
-				sRet &= "[" & query.TableName & "]"
+				If sRet.Length = 0 Then
+					sRet &= "[" & query.TableName & "]"
+				End If
 			Else
 				For Each relationInfo In relationInfoCollection
 					If Not relationInfo.Skip Then
@@ -463,8 +478,9 @@ Public Class Query
 			If tableName.Trim.ToLower() = mTableName.Trim.ToLower() Then
 				relationInfoCollection = New RelationInfoCollection(True)
 			Else
-				' The visited list is renewed for each target table, so each search may pass
-				' through every table once. It stops recursion around cyclic relations.
+				' The visited list is renewed for each target table and holds the tables on the
+				' path being searched, so a path passes through a table once. It stops recursion
+				' around cyclic relations, and each pass allows one more relation in the path.
 				mVisitedTableNames = New ArrayList()
 				For search = 1 To MaxDepth
 					' The child direction is tried before the parent direction, and the first
@@ -528,8 +544,8 @@ Public Class Query
 		Else
 			nodeName = Tools.GetAttributeOrEmpty(node, "Name")
 			tableNode = mXmlDoc.SelectSingleNode("//Table[@Name='" & nodeName & "']")
-			If mVisitedTableNames.Contains(nodeName) Then
-				'Prevent infinite loop
+			If searchdepth <= 1 Or mVisitedTableNames.Contains(nodeName) Then
+				'Stop at the depth limit and prevent infinite loop
 				Return Nothing
 			End If
 			mVisitedTableNames.Add(nodeName)
@@ -537,7 +553,7 @@ Public Class Query
 			childList = tableNode.SelectNodes(".//" & elementForDirection)
 			For Each child In childList
 				rc = GetRelationFromNode(elementForDirection, tableName, child, _
-					searchdepth)
+					searchdepth - 1)
 				If Not rc Is Nothing Then
 					' Prepending while the recursion unwinds leaves the chain in join order. A
 					' path Main -> A -> B yields [Main-A, A-B].
@@ -545,12 +561,13 @@ Public Class Query
 					Return rc
 				End If
 			Next
+			mVisitedTableNames.Remove(nodeName)
 		End If
 	End Function
 
 	Private Function NewRelationInfoFromNode(ByVal node As Xml.XmlNode) As RelationInfo
 		' For a ChildTable node, the containing element is the left side with ParentKeyName
-		' columns. For a ParentTable node, the sides and the key attributes swap.
+		' columns. A ParentTable node keeps that order, so each join adds the table it names.
 		If node.Name = "ChildTable" Then
 			Return New RelationInfo( _
 				Tools.GetAttributeOrEmpty(node.ParentNode, "Name"), _
@@ -558,9 +575,9 @@ Public Class Query
 				node), GettKeyNames("ChildKeyName", node))
 		End If
 		Return New RelationInfo( _
-			Tools.GetAttributeOrEmpty(node, "Name"), _
-			Tools.GetAttributeOrEmpty(node.ParentNode, "Name"), GettKeyNames("ChildKeyName", _
-				node), GettKeyNames("ParentKeyName", node))
+			Tools.GetAttributeOrEmpty(node.ParentNode, "Name"), _
+			Tools.GetAttributeOrEmpty(node, "Name"), GettKeyNames("ParentKeyName", _
+				node), GettKeyNames("ChildKeyName", node))
 	End Function
 
 	Private Function GettKeyNames(ByVal attrName As String, ByVal node As Xml.XmlNode) As String()

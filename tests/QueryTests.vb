@@ -1,14 +1,18 @@
 Public Class QueryTests
 	' Customers -> Orders -> OrderLines as ChildTable relations, Orders -> Customers as a
-	' ParentTable relation, Prices with two key columns and no relations.
+	' ParentTable relation, Payments a child of both Orders and Customers, Prices with two key
+	' columns as a child of OrderLines.
 	Private Const Schema As String = _
 		"<Schema>" & _
 		"<Table Name=""Customers""><Column Name=""Id"" IsPrimaryKey=""true""/><Column Name=""Name""/>" & _
-		"<ChildTable Name=""Orders""><Key ParentKeyName=""Id"" ChildKeyName=""CustomerId""/></ChildTable></Table>" & _
+		"<ChildTable Name=""Orders""><Key ParentKeyName=""Id"" ChildKeyName=""CustomerId""/></ChildTable>" & _
+		"<ChildTable Name=""Payments""><Key ParentKeyName=""Id"" ChildKeyName=""CustomerId""/></ChildTable></Table>" & _
 		"<Table Name=""Orders""><Column Name=""Id"" IsPrimaryKey=""true""/><Column Name=""CustomerId""/><Column Name=""Total""/>" & _
 		"<ChildTable Name=""OrderLines""><Key ParentKeyName=""Id"" ChildKeyName=""OrderId""/></ChildTable>" & _
+		"<ChildTable Name=""Payments""><Key ParentKeyName=""Id"" ChildKeyName=""OrderId""/></ChildTable>" & _
 		"<ParentTable Name=""Customers""><Key ParentKeyName=""CustomerId"" ChildKeyName=""Id""/></ParentTable></Table>" & _
-		"<Table Name=""OrderLines""><Column Name=""Id"" IsPrimaryKey=""true""/><Column Name=""OrderId""/><Column Name=""Product""/></Table>" & _
+		"<Table Name=""OrderLines""><Column Name=""Id"" IsPrimaryKey=""true""/><Column Name=""OrderId""/><Column Name=""Product""/>" & _
+		"<ChildTable Name=""Prices""><Key ParentKeyName=""Product"" ChildKeyName=""Code""/></ChildTable></Table><Table Name=""Payments""/>" & _
 		"<Table Name=""Prices""><Column Name=""Year"" IsPrimaryKey=""true""/><Column Name=""Code"" IsPrimaryKey=""true""/></Table>" & _
 		"</Schema>"
 
@@ -72,6 +76,20 @@ Public Class QueryTests
 			"WHERE [Customers].[Id] IN (SELECT [Id] FROM #Temp1); " & _
 			"SELECT * FROM Orders WHERE [Orders].[CustomerId] IN (SELECT [Id] FROM #Temp1)", _
 			Build(NewExampleQuery()))
+
+		' No filter, a related display column before the main table's, and a grandchild table.
+		Dim query As Query = NewQuery("Customers")
+		query.DisplayColumns.add(New DisplayColumn("Orders", "Total"))
+		query.DisplayColumns.add(New DisplayColumn("Customers", "Name"))
+		query.Children.Add("OrderLines")
+		Assert.Equal( _
+			"SELECT [Customers].[Id] INTO #Temp1 FROM [Customers]; " & _
+			"SELECT [Orders].[Total], [Customers].[Name] FROM ([Customers] " & _
+			"INNER JOIN [Orders] ON [Customers].[Id] = [Orders].[CustomerId]) " & _
+			"WHERE [Customers].[Id] IN (SELECT [Id] FROM #Temp1); " & _
+			"SELECT * FROM OrderLines WHERE [OrderLines].[OrderId] IN (SELECT [Id] FROM [Orders] " & _
+			"WHERE [Orders].[CustomerId] IN (SELECT [Id] FROM #Temp1))", _
+			Build(query))
 	End Sub
 
 	<Fact>
@@ -110,15 +128,23 @@ Public Class QueryTests
 		For Each chain As RelationInfoCollection In query.GetFilterRelationInfo
 			filter.Add(Describe(chain))
 		Next
-		Assert.Equal(New String() {"self0", "Orders.Id=OrderLines.OrderId", "Customers.Id=Orders.CustomerId"}, filter)
-		Assert.Equal("Customers.Id=Orders.CustomerId", Describe(CType(query.GetDisplayRelationInfo(0), RelationInfoCollection)))
+		Assert.Equal(New String() {"self0", "Orders.Id=OrderLines.OrderId", "Orders.CustomerId=Customers.Id"}, filter)
+		Assert.Contains("FROM (([Orders] INNER JOIN [OrderLines] ON [Orders].[Id] = [OrderLines].[OrderId]) " & _
+			"INNER JOIN [Customers] ON [Orders].[CustomerId] = [Customers].[Id]) WHERE", Build(query))
+		Assert.Equal("Orders.CustomerId=Customers.Id", Describe(CType(query.GetDisplayRelationInfo(0), RelationInfoCollection)))
 		Assert.Equal(1, query.GetChildRelationInfo.Count)
 
-		' From Customers, OrderLines lies two ChildTable steps away, joined in order.
+		' From Customers, OrderLines lies two ChildTable steps away, joined in order, and the
+		' shortest path to Payments wins over the one through Orders that is searched first, and
+		' Prices lies three steps away.
 		query = NewQuery("Customers")
 		query.Children.Add("OrderLines")
+		query.Children.Add("Payments")
+		query.Children.Add("Prices")
 		Assert.Equal("Customers.Id=Orders.CustomerId|Orders.Id=OrderLines.OrderId", _
 			Describe(CType(query.GetChildRelationInfo(0), RelationInfoCollection)))
+		Assert.Equal("Customers.Id=Payments.CustomerId", Describe(CType(query.GetChildRelationInfo(1), RelationInfoCollection)))
+		Assert.Equal(3, CType(query.GetChildRelationInfo(2), RelationInfoCollection).Count)
 	End Sub
 
 	<Fact>
