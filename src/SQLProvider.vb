@@ -566,14 +566,8 @@ Public Class Query
 	End Function
 
 	Private Function NewRelationInfoFromNode(ByVal node As Xml.XmlNode) As RelationInfo
-		' For a ChildTable node, the containing element is the left side with ParentKeyName
-		' columns. A ParentTable node keeps that order, so each join adds the table it names.
-		If node.Name = "ChildTable" Then
-			Return New RelationInfo( _
-				Tools.GetAttributeOrEmpty(node.ParentNode, "Name"), _
-				Tools.GetAttributeOrEmpty(node, "Name"), GettKeyNames("ParentKeyName", _
-				node), GettKeyNames("ChildKeyName", node))
-		End If
+		' For a ChildTable or a ParentTable node alike, the containing element is the left side
+		' with ParentKeyName columns, so each join adds the table that the node names.
 		Return New RelationInfo( _
 			Tools.GetAttributeOrEmpty(node.ParentNode, "Name"), _
 			Tools.GetAttributeOrEmpty(node, "Name"), GettKeyNames("ParentKeyName", _
