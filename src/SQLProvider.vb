@@ -229,7 +229,7 @@ Public Class SQLProvider
 		Return New String("("c, tableCount) & sRet
 	End Function
 
-	'Contructs a SelectFromTempTable
+	'Constructs a SelectFromTempTable
 	Private Function SelectFromTempTable(ByVal newTableName As String, ByVal newPKey As String, ByVal tempPKey As String, ByVal tempTableNumber As Integer) As String
 		Return "[" & newTableName & "].[" & newPKey & "] IN (SELECT [" & tempPKey & _
 			"] FROM #Temp" & tempTableNumber.ToString() & ")"
@@ -317,11 +317,11 @@ Public Class RelationInfo
 	Private mSkip As Boolean
 
 	Public Sub New(ByVal leftTableName As String, ByVal rightTableName As String, _
-		ByVal leftColumnNames As String(), ByVal rightColumNames As String())
+		ByVal leftColumnNames As String(), ByVal rightColumnNames As String())
 		mLeftTableName = leftTableName
 		mRightTableName = rightTableName
 		mLeftColumnNames = leftColumnNames
-		mRightColumnNames = rightColumNames
+		mRightColumnNames = rightColumnNames
 	End Sub
 
 	Public ReadOnly Property LeftTableName() As String
@@ -570,11 +570,11 @@ Public Class Query
 		' with ParentKeyName columns, so each join adds the table that the node names.
 		Return New RelationInfo( _
 			Tools.GetAttributeOrEmpty(node.ParentNode, "Name"), _
-			Tools.GetAttributeOrEmpty(node, "Name"), GettKeyNames("ParentKeyName", _
-				node), GettKeyNames("ChildKeyName", node))
+			Tools.GetAttributeOrEmpty(node, "Name"), GetKeyNames("ParentKeyName", _
+				node), GetKeyNames("ChildKeyName", node))
 	End Function
 
-	Private Function GettKeyNames(ByVal attrName As String, ByVal node As Xml.XmlNode) As String()
+	Private Function GetKeyNames(ByVal attrName As String, ByVal node As Xml.XmlNode) As String()
 		' One key name per child node of the relation element, in document order.
 		Dim names(node.ChildNodes.Count - 1) As String
 		Dim index As Integer
