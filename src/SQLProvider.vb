@@ -182,7 +182,7 @@ Public Class SQLProvider
 
 	Private Function SQLFromRelationInfo(ByVal query As Query, ByVal collectionList As ArrayList) As String
 		Dim tableCount As Integer
-		Dim iColumnCount As Integer
+		Dim columnIndex As Integer
 		Dim sRet As String = ""
 		Dim relationInfoCollection As RelationInfoCollection
 		Dim relationInfo As RelationInfo
@@ -208,14 +208,14 @@ Public Class SQLProvider
 						tableCount += 1
 						sRet &= " INNER JOIN [" & relationInfo.RightTableName & _
 							"] ON "
-						For iColumnCount = 0 To relationInfo.LeftColumnNames.GetUpperBound(0)
-							If iColumnCount > 0 Then
+						For columnIndex = 0 To relationInfo.LeftColumnNames.GetUpperBound(0)
+							If columnIndex > 0 Then
 								sRet &= " AND "
 							End If
 							sRet &= "[" & relationInfo.LeftTableName & "].[" & _
-								relationInfo.LeftColumnNames(iColumnCount) & _
+								relationInfo.LeftColumnNames(columnIndex) & _
 								"] = [" & relationInfo.RightTableName & "].[" & _
-								relationInfo.RightColumnNames(iColumnCount) & "]"
+								relationInfo.RightColumnNames(columnIndex) & "]"
 						Next
 						' Every join closes its own parenthesis, and the matching open ones
 						' are added in front at the end.
@@ -448,13 +448,13 @@ Public Class Query
 	Public ReadOnly Property GetChildRelationInfo() As ArrayList
 		Get
 			Dim distinctTableList As New ArrayList()
-			Dim iTableName As String
+			Dim tableName As String
 
 			' Repeated child names are dropped by exact, case-sensitive match, unlike the
 			' trimmed, lowercased matching elsewhere.
-			For Each iTableName In Children
-				If Not distinctTableList.Contains(iTableName) Then
-					distinctTableList.Add(iTableName)
+			For Each tableName In Children
+				If Not distinctTableList.Contains(tableName) Then
+					distinctTableList.Add(tableName)
 				End If
 			Next
 			Return GetRelations(distinctTableList)
